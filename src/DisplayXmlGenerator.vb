@@ -19,7 +19,7 @@ Public NotInheritable Class DisplayXmlGenerator
             Throw New InvalidOperationException("Unable to identify the embedded EmptyDisplay.di.ahc template. Available resources:" & Environment.NewLine & String.Join(Environment.NewLine, assembly.GetManifestResourceNames()))
         End If
 
-        Dim teplateDocument As XDocument
+        Dim templateDocument As XDocument
         Using templateStream = assembly.GetManifestResourceStream(resourceCandidates(0))
             ' A template containing a DTD makes the load throw, and no external resource is
             ' fetched while reading.
@@ -28,11 +28,11 @@ Public NotInheritable Class DisplayXmlGenerator
                 .XmlResolver = Nothing
             }
             Using templateReader = XmlReader.Create(templateStream, readerSettings)
-                teplateDocument = XDocument.Load(templateReader)
+                templateDocument = XDocument.Load(templateReader)
             End Using
         End Using
 
-        Dim display = teplateDocument.Root
+        Dim display = templateDocument.Root
         If display Is Nothing OrElse display.Name <> "Display" Then
             Throw New InvalidOperationException("The embedded template must have Display as its root element.")
         End If
@@ -287,12 +287,12 @@ Public NotInheritable Class DisplayXmlGenerator
 
             Dim eventHandlers = EnsureElement(display, "EventHandlers")
             ' Reuses the template's OnOpen handler, or adds one if the template has none.
-            Dim navigationBack = eventHandlers.Elements("EventHandler").FirstOrDefault(Function(e) CStr(e.Attribute("Event")) = "OnOpen")
-            If navigationBack Is Nothing Then
-                navigationBack = New XElement("EventHandler", New XAttribute("Event", "OnOpen"))
-                eventHandlers.Add(navigationBack)
+            Dim onOpenHandler = eventHandlers.Elements("EventHandler").FirstOrDefault(Function(e) CStr(e.Attribute("Event")) = "OnOpen")
+            If onOpenHandler Is Nothing Then
+                onOpenHandler = New XElement("EventHandler", New XAttribute("Event", "OnOpen"))
+                eventHandlers.Add(onOpenHandler)
             End If
-            Dim expression = EnsureElement(EnsureElement(navigationBack, "Script"), "ExpressionString")
+            Dim expression = EnsureElement(EnsureElement(onOpenHandler, "Script"), "ExpressionString")
             Dim newExpressions = String.Join(Environment.NewLine, startupExpressions)
             ' New assignments go after any existing script, one per line.
             expression.Value = If(String.IsNullOrEmpty(expression.Value), newExpressions, expression.Value & Environment.NewLine & newExpressions)
@@ -319,16 +319,16 @@ Public NotInheritable Class DisplayXmlGenerator
 
         ' The template has a baseline indentation; newly added child lines need
         ' empty lines removed when Save writes the indented XML.
-        For Each comment In display.DescendantsAndSelf().Where(Function(e) e.HasElements)
+        For Each element In display.DescendantsAndSelf().Where(Function(e) e.HasElements)
             ' XmlWriter stops indenting inside an element that holds text nodes. Removing
             ' whitespace-only text from elements with child elements lets the writer re-indent the
             ' whole tree. Leaf values are left alone, so a whitespace value survives.
-            For Each whitespace In comment.Nodes().OfType(Of XText)().Where(Function(t) String.IsNullOrWhiteSpace(t.Value)).ToList()
+            For Each whitespace In element.Nodes().OfType(Of XText)().Where(Function(t) String.IsNullOrWhiteSpace(t.Value)).ToList()
                 whitespace.Remove()
             Next
         Next
 
-        teplateDocument.Declaration = New XDeclaration("1.0", "utf-8", Nothing)
+        templateDocument.Declaration = New XDeclaration("1.0", "utf-8", Nothing)
         ' UTF-8 is written without a byte order mark. Entitize writes carriage returns in text as
         ' character references, so the joined OnOpen script keeps its line breaks when the file is
         ' read again.
@@ -340,7 +340,7 @@ Public NotInheritable Class DisplayXmlGenerator
             .NewLineHandling = NewLineHandling.Entitize
         }
         Using writer = XmlWriter.Create(filePath, settings)
-            teplateDocument.Save(writer)
+            templateDocument.Save(writer)
         End Using
     End Sub
 
