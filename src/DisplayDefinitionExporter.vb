@@ -151,11 +151,11 @@ Public NotInheritable Class DisplayDefinitionExporter
                         .Where(Function(p) p.Name = headerColumn.Key)
                     Dim propertyTypes = matchingProperties.Select(Function(p) p.PropertyType) _
                         .Distinct(StringComparer.Ordinal).ToList()
-                    Dim hasBool = propertyTypes.Any(Function(t) t = "BoolCustomPropertyDef" _
+                    Dim hasListType = propertyTypes.Any(Function(t) t = "BoolCustomPropertyDef" _
                                                            OrElse t = "SelectionCustomPropertyDef")
-                    Dim hasNonBool = propertyTypes.Any(Function(t) t <> "BoolCustomPropertyDef" _
+                    Dim hasNonListType = propertyTypes.Any(Function(t) t <> "BoolCustomPropertyDef" _
                                                            AndAlso t <> "SelectionCustomPropertyDef")
-                    If hasBool AndAlso hasNonBool Then
+                    If hasListType AndAlso hasNonListType Then
                         Throw New InvalidOperationException(
                             "Property '" & headerColumn.Key & "' has incompatible types across " &
                             "GEM Classes: " & String.Join(", ", propertyTypes) & ". It cannot " &

@@ -429,17 +429,17 @@ Public NotInheritable Class DisplayDefinitionReader
         Using workbook As New XLWorkbook(filePath)
             Dim ws = workbook.Worksheet("Device Information")
 
-            Dim headerStartColumn = ws.Row(1) _
+            Dim markerCells = ws.Row(1) _
                 .CellsUsed() _
                 .Where(Function(c) c.GetString() = "DVLiveDisplays.Metadata.v1") _
                 .ToList()
             ' Both a missing marker and a repeated marker are rejected.
-            If headerStartColumn.Count <> 1 Then
+            If markerCells.Count <> 1 Then
                 Throw New InvalidOperationException(
                     "The workbook does not contain supported GEM metadata. " &
                     "Export a new definition workbook using the updated tool.")
             End If
-            Dim metadataStartColumn = headerStartColumn(0).Address.ColumnNumber
+            Dim metadataStartColumn = markerCells(0).Address.ColumnNumber
 
             Dim requiredHeaders() As String = _
                 {"Linked GEM", "Property Name", "Property Type", "OptionId", "Option Label"}

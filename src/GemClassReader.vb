@@ -39,7 +39,7 @@ Public NotInheritable Class GemClassReader
 
     Public Shared Function ReadZip(filePath As String) As GemClassImportResult
         Dim result As New GemClassImportResult()
-        Dim seenParents As New HashSet(Of String)(StringComparer.Ordinal)
+        Dim seenLinkedGems As New HashSet(Of String)(StringComparer.Ordinal)
 
         Using archive = ZipFile.OpenRead(filePath)
             For Each entry In archive.Entries
@@ -85,7 +85,7 @@ Public NotInheritable Class GemClassReader
                         .SourceFile = entry.FullName
                     }
 
-                    If Not seenParents.Add(definition.LinkedGem) Then
+                    If Not seenLinkedGems.Add(definition.LinkedGem) Then
                         result.Warnings.Add(entry.FullName & ": duplicate GEM Class " &
                                             definition.LinkedGem & " was skipped.")
                         Continue For
