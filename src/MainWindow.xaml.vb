@@ -21,8 +21,7 @@ Partial Public Class MainWindow
     Private Sub License_Enter_Click(sender As Object, e As RoutedEventArgs)
         Dim app = TryCast(Application.Current, App)
         If app Is Nothing Then Return
-        Dim result = app.ReplaceLicenseViaDialog()
-        _vm.Status = result
+        _vm.Status = app.ReplaceLicenseViaDialog()
         ' When a licence is present, its details replace the message returned by the dialog.
         If app.CurrentLicense IsNot Nothing Then
             _vm.Status = $"Licensed to {app.CurrentLicense.LicenseUser} - {app.CurrentLicense.Organisation}, expires {app.CurrentLicense.ExpiresUtc:dd-MMM-yyyy}."
@@ -52,10 +51,9 @@ Partial Public Class MainWindow
         ' The Finally block always restores the cursor, even when the read throws.
         Mouse.OverrideCursor = Cursors.Wait
         Try
-            Dim importResult = GemClassReader.ReadZip(dialog.FileName)
             ' The current import is replaced only when ReadZip succeeds; if it throws, the grid
             ' and the earlier import stay as they were.
-            _gemImport = importResult
+            _gemImport = GemClassReader.ReadZip(dialog.FileName)
             GemClassesDataGrid.ItemsSource = _gemImport.GemClasses
             LoadedFilesText.Text = Path.GetFileName(dialog.FileName) & " — " & _gemImport.GemClasses.Count.ToString() & " GEM Classes loaded."
             ' Warnings take precedence, so an empty result that has warnings shows only the
